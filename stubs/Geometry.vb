@@ -361,9 +361,11 @@ Namespace Grasshopper.Kernel.Geometry
       Me.x0 = x0 : Me.y0 = y0 : Me.x1 = x1 : Me.y1 = y1
     End Sub
 
-    ''' <summary>Positive on the left of the line, negative on its right.</summary>
+    ''' <summary>The distance from the line, positive on its left and negative on its right; zero
+    ''' within 1E-9 of it.</summary>
     Friend Function Side(ByVal x As Double, ByVal y As Double) As Double
-      Return (x1 - x0) * (y - y0) - (y1 - y0) * (x - x0)
+      Dim d As Double = ((x1 - x0) * (y - y0) - (y1 - y0) * (x - x0)) / Math.Sqrt((x1 - x0) ^ 2 + (y1 - y0) ^ 2)
+      Return If(Math.Abs(d) < 0.000000001, 0, d)
     End Function
   End Class
 
@@ -380,10 +382,8 @@ Namespace Grasshopper.Kernel.Geometry
       Dim inside As Boolean = False
       For i As Integer = 0 To m_corners.Count - 1
         Dim a As Node2 = m_corners(i), b As Node2 = m_corners((i + 1) Mod m_corners.Count)
-        Dim length As Double = Math.Sqrt((b.x - a.x) ^ 2 + (b.y - a.y) ^ 2)
         Dim along As Double = (node.x - a.x) * (b.x - a.x) + (node.y - a.y) * (b.y - a.y)
-        If Math.Abs(New Line2(a.x, a.y, b.x, b.y).Side(node.x, node.y)) <= 1.0E-9 * Math.Max(length, 1) _
-          AndAlso along >= 0 AndAlso along <= length * length Then Return True
+        If New Line2(a.x, a.y, b.x, b.y).Side(node.x, node.y) = 0 AndAlso along >= 0 AndAlso along <= (b.x - a.x) ^ 2 + (b.y - a.y) ^ 2 Then Return True
         If (a.y > node.y) <> (b.y > node.y) AndAlso node.x < a.x + (node.y - a.y) * (b.x - a.x) / (b.y - a.y) Then inside = Not inside
       Next
       Return inside
