@@ -289,31 +289,41 @@ Namespace Grasshopper.Kernel.Geometry
     End Interface
   End Class
 
-  Public Class Node2Proximity
+  ''' <summary>A query for the nodes nearest to one node: at most MaxCount, never its own index, at a
+  ''' distance from MinRadius to MaxRadius, nearest first.</summary>
+  Public MustInherit Class NodeProximity
     Friend ReadOnly Position As Double(), Index As Integer, MaxCount As Integer, MinRadius As Double, MaxRadius As Double
     Public IndexList As New List(Of Integer)
     Public CurrentCount As Integer
 
-    Public Sub New(ByVal node As Node2, ByVal index As Integer, ByVal count As Integer, ByVal min_radius As Double, ByVal max_radius As Double)
-      Position = {node.x, node.y}
+    Friend Sub New(ByVal position As Double(), ByVal index As Integer, ByVal count As Integer, ByVal min_radius As Double, ByVal max_radius As Double)
+      Me.Position = position
       Me.Index = index
       MaxCount = count
       MinRadius = min_radius
       MaxRadius = max_radius
     End Sub
+
+    Friend Function Solve(ByVal root As TreeLeaf) As Boolean
+      IndexList = root.Nearest(Position, Index, MaxCount, MinRadius, MaxRadius)
+      CurrentCount = IndexList.Count
+      Return True
+    End Function
+  End Class
+
+  Public Class Node2Proximity
+    Inherits NodeProximity
+
+    Public Sub New(ByVal node As Node2, ByVal index As Integer, ByVal count As Integer, ByVal min_radius As Double, ByVal max_radius As Double)
+      MyBase.New({node.x, node.y}, index, count, min_radius, max_radius)
+    End Sub
   End Class
 
   Public Class Node3Proximity
-    Friend ReadOnly Position As Double(), Index As Integer, MaxCount As Integer, MinRadius As Double, MaxRadius As Double
-    Public IndexList As New List(Of Integer)
-    Public CurrentCount As Integer
+    Inherits NodeProximity
 
     Public Sub New(ByVal node As Node3, ByVal index As Integer, ByVal count As Integer, ByVal min_radius As Double, ByVal max_radius As Double)
-      Position = {node.x, node.y, node.z}
-      Me.Index = index
-      MaxCount = count
-      MinRadius = min_radius
-      MaxRadius = max_radius
+      MyBase.New({node.x, node.y, node.z}, index, count, min_radius, max_radius)
     End Sub
   End Class
 
@@ -329,9 +339,7 @@ Namespace Grasshopper.Kernel.Geometry
     End Sub
 
     Public Function SolveProximity(ByVal proximity As Node2Proximity) As Boolean
-      proximity.IndexList = m_root.Nearest(proximity.Position, proximity.Index, proximity.MaxCount, proximity.MinRadius, proximity.MaxRadius)
-      proximity.CurrentCount = proximity.IndexList.Count
-      Return True
+      Return proximity.Solve(m_root)
     End Function
   End Class
 
@@ -347,9 +355,7 @@ Namespace Grasshopper.Kernel.Geometry
     End Sub
 
     Public Function SolveProximity(ByVal proximity As Node3Proximity) As Boolean
-      proximity.IndexList = m_root.Nearest(proximity.Position, proximity.Index, proximity.MaxCount, proximity.MinRadius, proximity.MaxRadius)
-      proximity.CurrentCount = proximity.IndexList.Count
-      Return True
+      Return proximity.Solve(m_root)
     End Function
   End Class
 
