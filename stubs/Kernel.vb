@@ -300,8 +300,6 @@ Namespace Grasshopper.Kernel
 
     Private Shared Function Convert(Of T)(ByVal item As Object) As T
       If TypeOf item Is T Then Return DirectCast(item, T)
-      If TypeOf item Is Types.GH_Point AndAlso GetType(T) Is GetType(On3dPoint) Then item = DirectCast(item, Types.GH_Point).Point
-      If TypeOf item Is On3dPoint AndAlso GetType(T) Is GetType(Types.GH_Point) Then item = New Types.GH_Point(DirectCast(item, On3dPoint))
       Return DirectCast(Microsoft.VisualBasic.CompilerServices.Conversions.ChangeType(item, GetType(T)), T)
     End Function
 
