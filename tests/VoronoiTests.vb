@@ -58,6 +58,13 @@ Public Class VoronoiTests
     Return If(item Is Nothing, "", String.Join(" ", Corners(item).Select(Function(p) p.ToString()).Distinct().OrderBy(Function(s) s)))
   End Function
 
+  ''' <summary>The "Brute Force" item of the component's context menu, built as on a right click.</summary>
+  Private Shared Function BruteForceItem(ByVal c As GH_Component) As ToolStripMenuItem
+    Dim menu As New ContextMenuStrip()
+    c.AppendMenuItems(menu)
+    Return DirectCast(menu.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = "Brute Force"), ToolStripMenuItem)
+  End Function
+
   <Fact>
   Public Sub BruteForceMenuItemTogglesAndGivesTheDelaunayCells()
     Dim grid = String.Join(";", Enumerable.Range(0, 25).Select(Function(i) (i \ 5) & "," & (i Mod 5) * 1.5 & ",0")) & ";0,0,0"
@@ -65,36 +72,25 @@ Public Class VoronoiTests
     Dim delaunay = Items(c, "C").Select(AddressOf CornerSet).ToList()
     Assert.Equal(25, delaunay.Where(Function(s) s <> "").Count())
 
-    Dim menu As New ContextMenuStrip()
-    c.AppendMenuItems(menu)
-    Dim item = DirectCast(menu.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = "Brute Force"), ToolStripMenuItem)
+    Dim item As ToolStripMenuItem = BruteForceItem(c)
     Assert.False(item.Checked)
+    Output(c, "C").Clear()
     item.PerformClick()
     Assert.Equal(delaunay, Items(c, "C").Select(AddressOf CornerSet))
-    menu = New ContextMenuStrip()
-    c.AppendMenuItems(menu)
-    Assert.True(DirectCast(menu.Items(0), ToolStripMenuItem).Checked)
+    Assert.True(BruteForceItem(c).Checked)
   End Sub
-
-  Private Shared Function BruteForceChecked(ByVal c As GH_Component) As Boolean
-    Dim menu As New ContextMenuStrip()
-    c.AppendMenuItems(menu)
-    Return DirectCast(menu.Items(0), ToolStripMenuItem).Checked
-  End Function
 
   <Fact>
   Public Sub BruteForceSettingIsSavedAndOpened()
     Dim saved = New Component_PlanarVoronoi()
-    Dim menu As New ContextMenuStrip()
-    saved.AppendMenuItems(menu)
-    menu.Items(0).PerformClick()
+    BruteForceItem(saved).PerformClick()
     Dim chunk As New GH_IO.Serialization.GH_Chunk()
     Assert.True(saved.Write(chunk))
     Dim opened = New Component_PlanarVoronoi()
     Assert.True(opened.Read(chunk))
-    Assert.True(BruteForceChecked(opened))
+    Assert.True(BruteForceItem(opened).Checked)
     saved.Read(New GH_IO.Serialization.GH_Chunk())
-    Assert.False(BruteForceChecked(saved))
+    Assert.False(BruteForceItem(saved).Checked)
   End Sub
 
 End Class
