@@ -327,36 +327,41 @@ Namespace Grasshopper.Kernel.Geometry
     End Sub
   End Class
 
-  Public Class Node2Tree
-    Private ReadOnly m_root As TreeLeaf
+  ''' <summary>A quad or oc tree over a node list.</summary>
+  Public MustInherit Class NodeTree
+    Friend ReadOnly Root As TreeLeaf
 
     Friend Sub New(ByVal root As TreeLeaf)
-      m_root = root
+      Me.Root = root
     End Sub
 
-    Public Sub PerformAction(ByVal action As Node2Leaf.ILeafAction, ByVal filled_only As Boolean)
-      m_root.PerformAction(Function(leaf) action.LeafAction(New Node2Leaf(leaf)), filled_only)
-    End Sub
-
-    Public Function SolveProximity(ByVal proximity As Node2Proximity) As Boolean
-      Return proximity.Solve(m_root)
+    Public Function SolveProximity(ByVal proximity As NodeProximity) As Boolean
+      Return proximity.Solve(Root)
     End Function
   End Class
 
-  Public Class Node3Tree
-    Private ReadOnly m_root As TreeLeaf
+  Public Class Node2Tree
+    Inherits NodeTree
 
     Friend Sub New(ByVal root As TreeLeaf)
-      m_root = root
+      MyBase.New(root)
+    End Sub
+
+    Public Sub PerformAction(ByVal action As Node2Leaf.ILeafAction, ByVal filled_only As Boolean)
+      Root.PerformAction(Function(leaf) action.LeafAction(New Node2Leaf(leaf)), filled_only)
+    End Sub
+  End Class
+
+  Public Class Node3Tree
+    Inherits NodeTree
+
+    Friend Sub New(ByVal root As TreeLeaf)
+      MyBase.New(root)
     End Sub
 
     Public Sub PerformAction(ByVal action As Node3Leaf.ILeafAction, ByVal filled_only As Boolean)
-      m_root.PerformAction(Function(leaf) action.LeafAction(New Node3Leaf(leaf)), filled_only)
+      Root.PerformAction(Function(leaf) action.LeafAction(New Node3Leaf(leaf)), filled_only)
     End Sub
-
-    Public Function SolveProximity(ByVal proximity As Node3Proximity) As Boolean
-      Return proximity.Solve(m_root)
-    End Function
   End Class
 
   ''' <summary>The line through two points.</summary>

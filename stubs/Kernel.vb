@@ -177,8 +177,9 @@ Namespace Grasshopper.Kernel
       Return True
     End Function
 
-    Public Class GH_InputParamManager
-      Private ReadOnly m_params As List(Of IGH_Param)
+    ''' <summary>Registers a component's inputs or outputs.</summary>
+    Public MustInherit Class GH_ParamManager
+      Protected ReadOnly m_params As List(Of IGH_Param)
 
       Friend Sub New(ByVal params As List(Of IGH_Param))
         m_params = params
@@ -187,6 +188,14 @@ Namespace Grasshopper.Kernel
       Public Function Param(ByVal index As Integer) As IGH_Param
         Return m_params(index)
       End Function
+    End Class
+
+    Public Class GH_InputParamManager
+      Inherits GH_ParamManager
+
+      Friend Sub New(ByVal params As List(Of IGH_Param))
+        MyBase.New(params)
+      End Sub
 
       Private Sub Register(ByVal type_name As String, ByVal name As String, ByVal nickname As String, ByVal description As String, ByVal default_value As Object, ByVal list As Boolean)
         Dim p As New GH_Param(type_name, name, nickname, description, If(list, GH_ParamAccess.list, GH_ParamAccess.item))
@@ -220,15 +229,11 @@ Namespace Grasshopper.Kernel
     End Class
 
     Public Class GH_OutputParamManager
-      Private ReadOnly m_params As List(Of IGH_Param)
+      Inherits GH_ParamManager
 
       Friend Sub New(ByVal params As List(Of IGH_Param))
-        m_params = params
+        MyBase.New(params)
       End Sub
-
-      Public Function Param(ByVal index As Integer) As IGH_Param
-        Return m_params(index)
-      End Function
 
       Private Sub Register(ByVal type_name As String, ByVal name As String, ByVal nickname As String, ByVal description As String)
         m_params.Add(New GH_Param(type_name, name, nickname, description, GH_ParamAccess.tree))
