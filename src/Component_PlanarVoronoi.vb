@@ -230,6 +230,8 @@ Public Class Component_PlanarVoronoi
         CCPOINTS.Append(New Node2(P1, P2))
       End If
     Next
+    ' A box that misses the plane gives no area; Nothing lets the caller use its rectangle.
+    If CCPOINTS.Count < 3 Then Return Nothing
 
     Dim HULL As List(Of Integer) = New List(Of Integer)()
     ' HULL receives indices into CCPOINTS, and the boundary is copied in hull order.
