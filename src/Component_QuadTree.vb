@@ -34,7 +34,7 @@ Public Class Component_QuadTree
     ' Registers all input parameters.
     Protected Overrides Sub RegisterInputParams(ByVal pManager As GH_Component.GH_InputParamManager)
         pManager.Register_PointParam("Points", "P", "Input points", True)
-        pManager.Register_PlaneParam("Plane", "Pl", "Optional base plane. If omitted, the best fit plane is used", CType(New GH_Plane(OpenNurbs.OnPlane.World_xy), OpenNurbs.OnPlane), False)
+        pManager.Register_PlaneParam("Plane", "Pl", "Optional base plane. If omitted, the best fit plane is used", New OpenNurbs.OnPlane(OpenNurbs.OnPlane.World_xy), False)
         pManager.Register_BooleanParam("Square", "S", "Square leafs", False, False)
         pManager.Register_IntegerParam("Group", "G", "Permitted content per leaf", 5, False)
 

@@ -52,18 +52,6 @@ Namespace Grasshopper.Kernel.Types
     End Function
   End Class
 
-  Public Class GH_Plane
-    Public ReadOnly Value As OnPlane
-
-    Public Sub New(ByVal plane As IOnPlane)
-      Value = New OnPlane(plane)
-    End Sub
-
-    Public Shared Narrowing Operator CType(ByVal plane As GH_Plane) As OnPlane
-      Return New OnPlane(plane.Value)
-    End Operator
-  End Class
-
   ''' <summary>A box on a plane, centred on the plane's origin: Width along its x axis, Height along
   ''' y, Depth along z.</summary>
   Public Class GH_Box
