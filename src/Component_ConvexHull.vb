@@ -46,8 +46,8 @@ Public Class Component_ConvexHull
     Dim BasePlane As OnPlane = Nothing
     DA.GetData(1, BasePlane)
 
-    Dim XForm1 As OnXform = Nothing, XForm2 As OnXform = Nothing, Nodes As Node2List = Nothing
-    If Not TwoDUtil.MapPointsToPlane(Points, BasePlane, XForm1, XForm2, Nodes) Then
+    Dim ToPlane As OnXform = Nothing, FromPlane As OnXform = Nothing, Nodes As Node2List = Nothing
+    If Not TwoDUtil.MapPointsToPlane(Points, BasePlane, ToPlane, FromPlane, Nodes) Then
       AddRuntimeMessage(GH_RuntimeMessageLevel.Error, TwoDUtil.LastError)
       Return
     End If

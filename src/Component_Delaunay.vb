@@ -60,8 +60,8 @@ Public Class Component_Delaunay
       Return
     End If
 
-    Dim XForm1 As OnXform = Nothing, XForm2 As OnXform = Nothing, Nodes As Node2List = Nothing
-    If Not TwoDUtil.MapPointsToPlane(Points, GivenPlane, XForm1, XForm2, Nodes) Then
+    Dim ToPlane As OnXform = Nothing, FromPlane As OnXform = Nothing, Nodes As Node2List = Nothing
+    If Not TwoDUtil.MapPointsToPlane(Points, GivenPlane, ToPlane, FromPlane, Nodes) Then
       AddRuntimeMessage(GH_RuntimeMessageLevel.Error, TwoDUtil.LastError)
       Return
     End If

@@ -101,10 +101,10 @@ Public Class Component_FacetDome
 
 
         'Deal with optional radius
-        Dim radius_ As Double = Double.MinValue
-        ' If no radius is supplied, radius_ stays at Double.MinValue. That value is negative, so
-        ' SolvePattern produces sharp polyline facets.
-        DA.GetData(2, radius_)
+        Dim facet_radius As Double = Double.MinValue
+        ' If no radius is supplied, facet_radius stays at Double.MinValue. That value is negative,
+        ' so SolvePattern produces sharp polyline facets.
+        DA.GetData(2, facet_radius)
 
 
         'project points onto dome
@@ -134,7 +134,7 @@ Public Class Component_FacetDome
         'Create a new pattern for each plane
         Dim pattern As New List(Of GH.Kernel.Types.GH_Curve)
         For i As Integer = 0 To points.Count - 1
-            Dim patterncurve As OpenNURBS.OnCurve = SolvePattern(planes, i, box, radius_)
+            Dim patterncurve As OpenNURBS.OnCurve = SolvePattern(planes, i, box, facet_radius)
             If patterncurve Is Nothing Then
                 pattern.Add(Nothing)
             Else

@@ -67,10 +67,10 @@ Public Class Component_PlanarVoronoi
     '************************************************************
     ' Map the points onto the plane.
     '************************************************************
-    Dim ROOT_VD_SOL As OnXform = Nothing
+    Dim VD_IN_MAP As OnXform = Nothing
     Dim VD_OUT_MAP As OnXform = Nothing
     Dim NODES As Node2List = Nothing
-    If (Not TwoDUtil.MapPointsToPlane(POINTS, VPLANE, ROOT_VD_SOL, VD_OUT_MAP, NODES)) Then
+    If (Not TwoDUtil.MapPointsToPlane(POINTS, VPLANE, VD_IN_MAP, VD_OUT_MAP, NODES)) Then
       AddRuntimeMessage(GH_RuntimeMessageLevel.Error, TwoDUtil.LastError)
       Return
     End If
@@ -237,8 +237,8 @@ Public Class Component_PlanarVoronoi
     ' HULL receives indices into CCPOINTS, and the boundary is copied in hull order.
     ConvexHull.Solver.Compute(CCPOINTS, HULL)
     Dim BOUNDARY As Node2List = New Node2List()
-    For t2 As Integer = 0 To HULL.Count - 1
-      BOUNDARY.Append(CCPOINTS.Node(HULL(t2)))
+    For i As Integer = 0 To HULL.Count - 1
+      BOUNDARY.Append(CCPOINTS.Node(HULL(i)))
     Next
 
     Return BOUNDARY
