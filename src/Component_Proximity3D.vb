@@ -105,7 +105,7 @@ Public Class Component_Proximity3D
         ' Each point i gets branch bp + i. With bp {0}, point 3 lands in {0;3}.
         Dim bp As GH_Path = DA.ParameterTargetPath(0)
 
-        For i As Integer = 0 To cloud.Count - 1 Step +1
+        For i As Integer = 0 To cloud.Count - 1
             Dim p As GH_Path = bp.AppendElement(i)
             ' Branches are created even when nothing is found, so branch i always belongs to point
             ' i.
