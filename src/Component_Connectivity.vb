@@ -60,14 +60,13 @@ Public Class Component_Connectivity
       Return
     End If
 
-    Dim XForm1 As OnXform = Nothing, XForm2 As OnXform = Nothing, Nodes As Grasshopper.Kernel.Geometry.Node2List = Nothing
-    If Not TwoDUtil.MapPointsToPlane(Points, GivenPlane, XForm1, XForm2, Nodes) Then
+    Dim ToPlane As OnXform = Nothing, FromPlane As OnXform = Nothing, Nodes As Grasshopper.Kernel.Geometry.Node2List = Nothing
+    If Not TwoDUtil.MapPointsToPlane(Points, GivenPlane, ToPlane, FromPlane, Nodes) Then
       AddRuntimeMessage(GH_RuntimeMessageLevel.Error, TwoDUtil.LastError)
       Return
     End If
 
-    Dim Connectivity As Grasshopper.Kernel.Geometry.Delaunay.Connectivity = Nothing
-    Connectivity = Grasshopper.Kernel.Geometry.Delaunay.Solver.Solve_Connectivity(Nodes, 0.001, False)
+    Dim Connectivity As Grasshopper.Kernel.Geometry.Delaunay.Connectivity = Grasshopper.Kernel.Geometry.Delaunay.Solver.Solve_Connectivity(Nodes, 0.001, False)
     If Connectivity Is Nothing Then
       AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Connectivity could not be solved")
       Return

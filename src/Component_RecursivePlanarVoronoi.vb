@@ -88,9 +88,9 @@ Public Class Component_RecursivePlanarVoronoi
     ' Map the points onto the plane.
     '************************************************************
     Dim NODES As Node2List = Nothing
-    Dim ROOT_VD_SOL As OnXform = Nothing
+    Dim VD_IN_MAP As OnXform = Nothing
     Dim VD_OUT_MAP As OnXform = Nothing
-    If (Not TwoDUtil.MapPointsToPlane(POINTS, VPLANE, ROOT_VD_SOL, VD_OUT_MAP, NODES)) Then
+    If (Not TwoDUtil.MapPointsToPlane(POINTS, VPLANE, VD_IN_MAP, VD_OUT_MAP, NODES)) Then
       AddRuntimeMessage(GH_RuntimeMessageLevel.Error, TwoDUtil.LastError)
       Return
     End If
@@ -149,7 +149,7 @@ Public Class Component_RecursivePlanarVoronoi
       NODES = Nothing
       ' The map is recomputed for each generation, and the resulting VD_OUT_MAP is the one used
       ' to place that generation's curves.
-      If Not TwoDUtil.MapPointsToPlane(POINTS, VPLANE, ROOT_VD_SOL, VD_OUT_MAP, NODES) Then
+      If Not TwoDUtil.MapPointsToPlane(POINTS, VPLANE, VD_IN_MAP, VD_OUT_MAP, NODES) Then
         AddRuntimeMessage(GH_RuntimeMessageLevel.Error, TwoDUtil.LastError)
         Return
       End If
@@ -289,8 +289,7 @@ Public Class Component_RecursivePlanarVoronoi
   End Function
 
   Public Sub ManagerConstructed(ByVal side As GH_VarParamSide, ByVal manager As Grasshopper.GUI.GH_VariableParameterManager) Implements IGH_VarParamComponent.ManagerConstructed
-    Dim C As GH_IncrementalParamNameConstructor = New GH_IncrementalParamNameConstructor("G{0}", 0)
-    manager.NameConstructor = C
+    manager.NameConstructor = New GH_IncrementalParamNameConstructor("G{0}", 0)
   End Sub
 
   ''' <summary>
@@ -310,8 +309,8 @@ Public Class Component_RecursivePlanarVoronoi
       Params.Input(i).Optional = True
 
       ' Input i is written to output i-1.
-      Dim KleeneCounter As Integer = i - 1
-      If (KleeneCounter >= Params.Output.Count) Then
+      Dim OutputIndex As Integer = i - 1
+      If (OutputIndex >= Params.Output.Count) Then
         Dim CURV_PARAM As New Param_Curve()
         CURV_PARAM.Name = "Diagram " & i
         CURV_PARAM.NickName = "D" & i
